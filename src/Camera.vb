@@ -25,7 +25,7 @@ Public Class Camera
     ''' </summary>
     Dim m_DsiDevs() As AImager = Nothing
     ''' <summary>
-    ''' Both the capture thread and the new-image event write this flag. Assigning True stores -1,
+    ''' The capture thread sets this flag once the image is in m_imgBuffer. Assigning True stores -1,
     ''' so ImageReady tests for non-zero rather than for 1.
     ''' </summary>
     Dim m_bImageReady As Integer = 0 'Event-based so 0=NO, -1 = True
@@ -569,13 +569,11 @@ Public Class Camera
     End Function
 
     ''' <summary>
-    ''' Runs on whatever thread the imager raises its event on. It stores the image, marks it ready,
-    ''' then puts the device back to TimedNormal readout, which stays in force until GetImage sets
-    ''' another mode.
+    ''' Runs on whatever thread the imager raises its event on. It stores the image, then puts the
+    ''' device back to TimedNormal readout, which stays in force until GetImage sets another mode.
     ''' </summary>
     Private Sub DsiNewImageEvent(ByVal Imager As Object, ByVal image As Meade.Imager.ImageEventArgs)
         m_CurrentImage = image.theImage
-        m_bImageReady = True
 
         Try
             Dim dev As DsiDevice = DirectCast(m_DsiDevs(m_nCameraIndex), DSI).dsi
@@ -902,8 +900,7 @@ Public Class Camera
 
     ' Return True if the camera has completed the exposure and is ready to download the image
     Public Function ImageReady() As Boolean
-        ' Becomes True when either the capture thread finishes or the new-image event fires,
-        ' whichever comes first.
+        ' Becomes True when the capture thread finishes, after it has unpacked the image.
         Return m_bImageReady <> 0
     End Function
 
