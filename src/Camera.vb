@@ -491,8 +491,8 @@ Public Class Camera
             If (nCameraIndex < m_nImagerCount) Then
                 Dim dev As DsiDevice = DirectCast(m_DsiDevs(nCameraIndex), DSI).dsi
 
-                nWidth = dev.ImgHeight
-                nHeight = dev.ImgWidth
+                nWidth = dev.ImgWidth
+                nHeight = dev.ImgHeight
                 sCCDType = m_DsiDevs(nCameraIndex).CCDNumber
                 sMeadeName = m_DsiDevs(nCameraIndex).Name
 
@@ -553,7 +553,8 @@ Public Class Camera
                 m_nPixelsHeight = dev.ImgHeight
                 m_nPixelsWidth = dev.ImgWidth
 
-                'Add the new image event
+                'Add the new image event, once
+                RemoveHandler m_DsiDevs(nIndex).OnNewImage, AddressOf DsiNewImageEvent
                 AddHandler m_DsiDevs(nIndex).OnNewImage, AddressOf DsiNewImageEvent
 
                 _HadFatalError = False
@@ -780,9 +781,8 @@ Public Class Camera
             ' A positive nEvenLines means the image arrived as two interleaved fields; zero means
             ' every line is in pData2.
             If nEvenLines > 0 Then
-                ' An exception while unpacking is discarded here. m_imgBuffer keeps whatever was
-                ' already written and HadFatalError is not set, though the ready flag is still
-                ' raised.
+                ' An exception while unpacking is passed on to the outer handler, which sets
+                ' HadFatalError before the ready flag is raised.
                 Try
                     Dim nCameraSizeX As Integer = nHeight * nWidth
                     ' Sized nOddLines + 1 lines beyond the copied data, so the skip offset below
@@ -831,7 +831,7 @@ Public Class Camera
                         Next
                     End If
                 Catch ex As Exception
-
+                    Throw
                 End Try
             Else
                 Try
@@ -859,7 +859,7 @@ Public Class Camera
                         Next
                     End If
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End If
         Catch ex As Exception
@@ -948,14 +948,14 @@ Public Class Camera
             fits.InitSimpleHeader()
 
             Dim x1, y1, x2, y2, x, y As Integer
-            ' The start is clamped to the last pixel and the end to the sensor edge. With StartX
+            ' The start is clamped to the sensor and the end to the sensor edge. With StartX
             ' 10, NumX 100 and a width of 50, columns 10 to 49 fill file columns 0 to 39, and the
             ' rest of the 100-wide array is not written here.
             x1 = Math.Max(0, StartX)
-            x1 = Math.Min(CameraXSize - 1, StartX)
+            x1 = Math.Min(CameraXSize - 1, x1)
             x2 = Math.Min(CameraXSize - 1, x1 + NumX - 1)
             y1 = Math.Max(0, StartY)
-            y1 = Math.Min(CameraYSize - 1, StartY)
+            y1 = Math.Min(CameraYSize - 1, y1)
             y2 = Math.Min(CameraYSize - 1, y1 + NumY - 1)
 
             For x = x1 To x2

@@ -91,6 +91,7 @@ Public Class CameraTests
         For I As Integer = 0 To sCCDs.Length - 1
             Assert.True(cam.GetCCDInfo(I, nWidth, nHeight, sCCDType, sMeadeModel, sMeadeName))
             Assert.Equal({sCCDs(I), sModels(I), "Imager " & sCCDs(I)}, {sCCDType, sMeadeModel, sMeadeName})
+            Assert.Equal({8, 6}, {nWidth, nHeight})
         Next
         Assert.False(cam.GetCCDInfo(sCCDs.Length, nWidth, nHeight, sCCDType, sMeadeModel, sMeadeName))
     End Sub
