@@ -51,7 +51,7 @@ Public Class DSI
         Return sSetting.Split(";"c).Select(Function(s) s.Split(","c)).ToArray()
     End Function
 
-    Public Function ImagerList() As String()
+    Public Shared Function ImagerList() As String()
         Return Attached().Select(Function(e) e(0)).ToArray()
     End Function
 

@@ -13,7 +13,7 @@ Namespace Meade.Imager
         ''' Names of the attached imagers, as DSI.ImagerList gives them.
         ''' </summary>
         Public Shared Function GetDeviceNames() As String()
-            Return New DSI().ImagerList()
+            Return DSI.ImagerList()
         End Function
     End Class
 
