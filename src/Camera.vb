@@ -38,7 +38,7 @@ Public Class Camera
     Dim m_OddPtr As IntPtr
     ''' <summary>
     ''' Starts with two elements, so before the first capture any Pixel read past index 1 fails and
-    ''' is logged. GetImage replaces it with nHeight * (nWidth + 1) + 1 entries, one 16-bit sample
+    ''' is logged. GetImage replaces it with nLineLength * (nLineCount + 1) + 1 entries, one 16-bit sample
     ''' per element.
     ''' </summary>
     Dim m_imgBuffer(1) As Integer
@@ -689,8 +689,8 @@ Public Class Camera
     ''' caller stops waiting.
     ''' </summary>
     Private Sub GetImage()
-        Dim t1 As Integer
-        Dim t2 As Integer
+        Dim nSource As Integer
+        Dim nTarget As Integer
 
         Try
             ' Scales the stored duration by 10000 into an unsigned count, so 1.5 gives 15000. A
@@ -707,9 +707,9 @@ Public Class Camera
             Dim sMeadeModel As String = ""
             Dim sMeadeName As String = ""
 
-            ' Called to refresh m_Model and to fail early on a bad index. t1 and t2 receive the
-            ' sizes here but are reused as scratch indices below.
-            If GetCCDInfo(m_nCameraIndex, t2, t1, sCCDType, sMeadeModel, sMeadeName) = False Then
+            ' Called to refresh m_Model and to fail early on a bad index. nTarget and nSource receive
+            ' the sizes here but are reused as buffer offsets below.
+            If GetCCDInfo(m_nCameraIndex, nTarget, nSource, sCCDType, sMeadeModel, sMeadeName) = False Then
                 Throw New Exception("GetImage: Failed to get CCD Info for DSI Device at Index " & m_nCameraIndex)
             End If
 
@@ -758,17 +758,15 @@ Public Class Camera
 
             Dim pData As IntPtr
             Dim pData2 As IntPtr
-            Dim nOddLines As Integer, nEvenLines As Integer, nOddCount As Integer
-            Dim nOffsetOdd As Integer, nOffsetEven As Integer
-            Dim nWidth As Integer, nHeight As Integer
+            Dim nSkipLines As Integer, nLines As Integer, nLines2 As Integer
+            Dim nStride As Integer, nLineStart As Integer
+            Dim nLineCount As Integer, nLineLength As Integer
             Dim nBins As Integer, nExtra As Integer
 
             Try
-                ' Outputs arrive by position. Below, nOffsetOdd is the line stride in 16-bit words
-                ' and nOffsetEven the start offset within a line. nEvenLines and nOddCount are the
-                ' line counts in pData and pData2, and nOddLines sets how many leading lines are
-                ' skipped.
-                dev.GetImage(pData, pData2, nOffsetOdd, nEvenLines, nOddCount, nBins, nExtra, nHeight, nWidth, nOffsetEven, nOddLines)
+                ' Outputs arrive by position. nStride and nLineStart count 16-bit words, and
+                ' nSkipLines sets how many leading lines are skipped.
+                dev.GetImage(pData, pData2, nStride, nLines, nLines2, nBins, nExtra, nLineLength, nLineCount, nLineStart, nSkipLines)
             Catch ex As Exception
                 ' When an inner exception exists, its message is appended after a CR LF so the
                 ' device's reason is kept.
@@ -778,56 +776,56 @@ Public Class Camera
                 Throw New Exception("DSI GetImage Failed: " & ex.Message & Chr(13) & Chr(10) & ex.InnerException.Message)
             End Try
 
-            ' A positive nEvenLines means the image arrived as two interleaved fields; zero means
+            ' A positive nLines means the image arrived as two interleaved fields; zero means
             ' every line is in pData2.
-            If nEvenLines > 0 Then
+            If nLines > 0 Then
                 ' An exception while unpacking is passed on to the outer handler, which sets
                 ' HadFatalError before the ready flag is raised.
                 Try
-                    Dim nCameraSizeX As Integer = nHeight * nWidth
-                    ' Sized nOddLines + 1 lines beyond the copied data, so the skip offset below
-                    ' stays inside the arrays. With nOffsetOdd 10, nEvenLines 5 and nOddLines 2,
+                    Dim nCameraSizeX As Integer = nLineLength * nLineCount
+                    ' Sized nSkipLines + 1 lines beyond the copied data, so the skip offset below
+                    ' stays inside the arrays. With nStride 10, nLines 5 and nSkipLines 2,
                     ' buf1 has 161 bytes, 100 are copied, and iBuf1 gets 50 filled words followed
                     ' by zeros.
-                    Dim buf1(2 * nOffsetOdd * (nEvenLines + nOddLines + 1)) As Byte
-                    Dim buf2(2 * nOffsetOdd * (nOddCount + nOddLines + 1)) As Byte
+                    Dim buf1(2 * nStride * (nLines + nSkipLines + 1)) As Byte
+                    Dim buf2(2 * nStride * (nLines2 + nSkipLines + 1)) As Byte
 
-                    Dim iBuf1(nOffsetOdd * (nEvenLines + nOddLines + 1)) As Integer
-                    Dim iBuf2(nOffsetOdd * (nOddCount + nOddLines + 1)) As Integer
+                    Dim iBuf1(nStride * (nLines + nSkipLines + 1)) As Integer
+                    Dim iBuf2(nStride * (nLines2 + nSkipLines + 1)) As Integer
 
 
-                    ' Leaves nHeight + 1 spare entries beyond the nWidth * nHeight that the loops
-                    ' fill.
-                    ReDim m_imgBuffer(nHeight * (nWidth + 1))
-                    Runtime.InteropServices.Marshal.Copy(pData, buf1, 0, 2 * nOffsetOdd * nEvenLines)
+                    ' Leaves nLineLength + 1 spare entries beyond the nLineCount * nLineLength that
+                    ' the loops fill.
+                    ReDim m_imgBuffer(nLineLength * (nLineCount + 1))
+                    Runtime.InteropServices.Marshal.Copy(pData, buf1, 0, 2 * nStride * nLines)
                     ' Combines byte pairs, high byte first, into words. Only the copied words are
                     ' converted; the rest of iBuf1 stays 0.
-                    SwapWords(buf1, iBuf1, nOffsetOdd * nEvenLines)
+                    SwapWords(buf1, iBuf1, nStride * nLines)
 
-                    Runtime.InteropServices.Marshal.Copy(pData2, buf2, 0, 2 * nOffsetOdd * nOddCount)
-                    SwapWords(buf2, iBuf2, nOffsetOdd * nOddCount)
+                    Runtime.InteropServices.Marshal.Copy(pData2, buf2, 0, 2 * nStride * nLines2)
+                    SwapWords(buf2, iBuf2, nStride * nLines2)
 
                     If m_bIsColor = False Then
-                        ' Int floors, so the skip is half of nOddLines rounded down; 5 gives a
+                        ' Int floors, so the skip is half of nSkipLines rounded down; 5 gives a
                         ' start line of 2.
-                        Dim nTemp As Integer = Int(nOddLines / 2)
-                        For I1 As Integer = 0 To nWidth - 1 Step 2
-                            t2 = I1 * nHeight
-                            t1 = nOffsetEven + nTemp * nOffsetOdd
-                            For nX As Integer = 0 To nHeight - 1
-                                m_imgBuffer(nX + t2) = iBuf2(nX + t1)
+                        Dim nSourceLine As Integer = Int(nSkipLines / 2)
+                        For nY As Integer = 0 To nLineCount - 1 Step 2
+                            nTarget = nY * nLineLength
+                            nSource = nLineStart + nSourceLine * nStride
+                            For nX As Integer = 0 To nLineLength - 1
+                                m_imgBuffer(nX + nTarget) = iBuf2(nX + nSource)
                             Next
-                            nTemp += 1
+                            nSourceLine += 1
                         Next
 
-                        nTemp = Int(nOddLines / 2) + 1 'skip the first line
-                        For I1 As Integer = 1 To nWidth - 1 Step 2
-                            t2 = I1 * nHeight
-                            t1 = nOffsetEven + nTemp * nOffsetOdd
-                            For nX As Integer = 0 To nHeight - 1
-                                m_imgBuffer(nX + t2) = iBuf1(nX + t1)
+                        nSourceLine = Int(nSkipLines / 2) + 1 'skip the first line
+                        For nY As Integer = 1 To nLineCount - 1 Step 2
+                            nTarget = nY * nLineLength
+                            nSource = nLineStart + nSourceLine * nStride
+                            For nX As Integer = 0 To nLineLength - 1
+                                m_imgBuffer(nX + nTarget) = iBuf1(nX + nSource)
                             Next
-                            nTemp += 1
+                            nSourceLine += 1
                         Next
                     End If
                 Catch ex As Exception
@@ -835,27 +833,27 @@ Public Class Camera
                 End Try
             Else
                 Try
-                    Dim nCameraSizeX As Integer = nHeight * nWidth
-                    ' Doubling makes the skip below equal to the full nOddLines count, since one
-                    ' field supplies every output line; nOddLines 3 becomes 6 and nTemp starts at
-                    ' 3.
-                    nOddLines *= 2
-                    Dim buf1(2 * nOffsetOdd * (nOddCount + nOddLines + 1)) As Byte
-                    Dim iBuf1(nOffsetOdd * (nOddCount + nOddLines + 1)) As Integer
-                    ReDim m_imgBuffer(nHeight * (nWidth + 1))
-                    Runtime.InteropServices.Marshal.Copy(pData2, buf1, 0, 2 * nOffsetOdd * nOddCount)
-                    SwapWords(buf1, iBuf1, nOffsetOdd * nOddCount)
+                    Dim nCameraSizeX As Integer = nLineLength * nLineCount
+                    ' Doubling makes the skip below equal to the full nSkipLines count, since one
+                    ' field supplies every output line; nSkipLines 3 becomes 6 and nSourceLine starts
+                    ' at 3.
+                    nSkipLines *= 2
+                    Dim buf1(2 * nStride * (nLines2 + nSkipLines + 1)) As Byte
+                    Dim iBuf1(nStride * (nLines2 + nSkipLines + 1)) As Integer
+                    ReDim m_imgBuffer(nLineLength * (nLineCount + 1))
+                    Runtime.InteropServices.Marshal.Copy(pData2, buf1, 0, 2 * nStride * nLines2)
+                    SwapWords(buf1, iBuf1, nStride * nLines2)
                     If m_bIsColor = False Then
-                        Dim nTemp As Integer = Int(nOddLines / 2)
+                        Dim nSourceLine As Integer = Int(nSkipLines / 2)
                         ' Each output line takes the next consecutive line of pData2, one source
                         ' line per output line.
-                        For I1 As Integer = 0 To nWidth - 1
-                            t2 = I1 * nHeight
-                            t1 = nOffsetEven + nTemp * nOffsetOdd
-                            For nX As Integer = 0 To nHeight - 1
-                                m_imgBuffer(nX + t2) = iBuf1(nX + t1)
+                        For nY As Integer = 0 To nLineCount - 1
+                            nTarget = nY * nLineLength
+                            nSource = nLineStart + nSourceLine * nStride
+                            For nX As Integer = 0 To nLineLength - 1
+                                m_imgBuffer(nX + nTarget) = iBuf1(nX + nSource)
                             Next
-                            nTemp += 1
+                            nSourceLine += 1
                         Next
                     End If
                 Catch ex As Exception
