@@ -135,14 +135,10 @@ Public Class Camera
     ''' </summary>
     Public ReadOnly Property DsiBusSpeed() As String
         Get
-            Dim sDeviceReport1 As String = ""
-
             Try
                 Dim dev As DsiDevice = DirectCast(m_DsiDevs(m_nCameraIndex), DSI).dsi
 
-                sDeviceReport1 = dev.BusSpeed.ToString
-
-                Return sDeviceReport1
+                Return dev.BusSpeed.ToString
             Catch ex As Exception
                 Return "Error"
             End Try
@@ -773,7 +769,7 @@ Public Class Camera
                 If ex.InnerException Is Nothing Then
                     Throw New Exception("DSI GetImage Failed: " & ex.Message)
                 End If
-                Throw New Exception("DSI GetImage Failed: " & ex.Message & Chr(13) & Chr(10) & ex.InnerException.Message)
+                Throw New Exception("DSI GetImage Failed: " & ex.Message & vbCrLf & ex.InnerException.Message)
             End Try
 
             ' A positive nLines means the image arrived as two interleaved fields; zero means
@@ -782,7 +778,6 @@ Public Class Camera
                 ' An exception while unpacking is passed on to the outer handler, which sets
                 ' HadFatalError before the ready flag is raised.
                 Try
-                    Dim nCameraSizeX As Integer = nLineLength * nLineCount
                     ' Sized nSkipLines + 1 lines beyond the copied data, so the skip offset below
                     ' stays inside the arrays. With nStride 10, nLines 5 and nSkipLines 2,
                     ' buf1 has 161 bytes, 100 are copied, and iBuf1 gets 50 filled words followed
@@ -833,7 +828,6 @@ Public Class Camera
                 End Try
             Else
                 Try
-                    Dim nCameraSizeX As Integer = nLineLength * nLineCount
                     ' Doubling makes the skip below equal to the full nSkipLines count, since one
                     ' field supplies every output line; nSkipLines 3 becomes 6 and nSourceLine starts
                     ' at 3.
