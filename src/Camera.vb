@@ -28,7 +28,7 @@ Public Class Camera
     ''' The capture thread sets this flag once the image is in m_imgBuffer. Assigning True stores -1,
     ''' so ImageReady tests for non-zero rather than for 1.
     ''' </summary>
-    Dim m_bImageReady As Integer = 0 'Event-based so 0=NO, -1 = True
+    Dim m_bImageReady As Integer = 0 '0 = No, -1 = True
     ''' <summary>
     ''' Latest image delivered by the new-image event. GetBitmap returns its bitmap, while Pixel
     ''' reads m_imgBuffer instead.
@@ -454,10 +454,10 @@ Public Class Camera
     ''' critical message box. It does not rethrow, so every caller falls through to its False
     ''' return.
     ''' </summary>
-    Private Sub HandleException(ByVal sMsg As String, ByVal bThrow As Boolean, Optional ByVal bMSgBox As Boolean = False)
+    Private Sub HandleException(ByVal sMsg As String, ByVal bThrow As Boolean, Optional ByVal bMsgBox As Boolean = False)
         _HadFatalError = True
         _LastErrorMessage = sMsg
-        If bMSgBox Then MsgBox(sMsg, vbMsgBoxSetForeground Or vbCritical)
+        If bMsgBox Then MsgBox(sMsg, vbMsgBoxSetForeground Or vbCritical)
     End Sub
 
     ''' <summary>
