@@ -45,14 +45,14 @@ Public Class DSI
         dsi = New DsiDevice(Me)
     End Sub
 
-    Private Shared Function Attached() As String()()
+    Friend Shared Function Attached() As String()()
         Dim sSetting As String = Environment.GetEnvironmentVariable("DSI_IMAGERS")
         If String.IsNullOrEmpty(sSetting) Then sSetting = "DSI Pro III,ICX285AL,1360,1024"
         Return sSetting.Split(";"c).Select(Function(s) s.Split(","c)).ToArray()
     End Function
 
-    Public Shared Function ImagerList() As String()
-        Return Attached().Select(Function(e) e(0)).ToArray()
+    Public Function ImagerList() As String()
+        Return Util.GetDeviceNames()
     End Function
 
     Public Overrides Sub InitImager(ByVal sName As String)

@@ -10,10 +10,10 @@ End Namespace
 Namespace Meade.Imager
     Public Class Util
         ''' <summary>
-        ''' Names of the attached imagers, as DSI.ImagerList gives them.
+        ''' Names of the attached imagers.
         ''' </summary>
         Public Shared Function GetDeviceNames() As String()
-            Return DSI.ImagerList()
+            Return DSI.Attached().Select(Function(e) e(0)).ToArray()
         End Function
     End Class
 
